@@ -9,6 +9,8 @@
 Public Class SqlServerStandIn
     Private ReadOnly db As SqliteConnection
     Private ReadOnly listener As TcpListener
+    ''' <summary>The default collation (LCID 0x409, sort id 0x34), sent at login and with nvarchar columns.</summary>
+    Private Shared ReadOnly Collation As Byte() = {9, 4, &HD0, 0, &H34}
 
     Public Shared Sub Main(args As String())
         Dim server As New SqlServerStandIn(CInt(args(0)), args(1))
@@ -51,7 +53,11 @@ Public Class SqlServerStandIn
                         Case &H12 ' PRELOGIN: VERSION, and ENCRYPTION = not supported
                             w.Write(New Byte() {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 16, 0, 0, 0, 0, 0, 2})
                         Case &H10 ' LOGIN7: the default collation, then LOGINACK for TDS 7.4
-                            Token(w, &HE3, Sub(b) b.Write(New Byte() {7, 5, 9, 4, &HD0, 0, &H34, 0}))
+                            Token(w, &HE3, Sub(b)
+                                               b.Write(New Byte() {7, 5})
+                                               b.Write(Collation)
+                                               b.Write(CByte(0))
+                                           End Sub)
                             Token(w, &HAD, Sub(b)
                                                b.Write(New Byte() {1, &H74, 0, 0, 4})
                                                BVarchar(b, "SqlServerStandIn")
@@ -155,7 +161,12 @@ Public Class SqlServerStandIn
             End Select
             w.Write(0)
             w.Write(CUShort(1)) ' nullable
-            w.Write(If(types(c) = &HE7, New Byte() {&HE7, &H40, &H1F, 9, 4, &HD0, 0, &H34}, New Byte() {types(c), 8}))
+            If types(c) = &HE7 Then
+                w.Write(New Byte() {&HE7, &H40, &H1F}) ' nvarchar(4000)
+                w.Write(Collation)
+            Else
+                w.Write(New Byte() {types(c), 8})
+            End If
             BVarchar(w, rd.GetName(c))
         Next
         For Each values In rows
