@@ -237,14 +237,15 @@ Public Class clsUtilities
         SQL = "SELECT DISTINCT @mkt as Market, MarketWatch.SecuritySymbol, MarketWatch.SecurityCode, MarketWatch.ISINCode FROM MarketWatch INNER JOIN OrdersStatus ON (MarketWatch.SecuritySymbol=OrdersStatus.CharCode AND MarketWatch.Market=OrdersStatus.Market) "
         ' BETWEEN one value matches only rows whose Date equals that day at midnight, since the
         ' time part is removed.
-        SQL = SQL & " WHERE OrdersStatus.custInternalNo=@InternalNo AND (ordersStatus.[Date] BETWEEN @TradingDay AND @TradingDay) AND OrdersStatus.Active=1 AND MarketWatch.Active=1 "
+        SQL = SQL & " WHERE OrdersStatus.custInternalNo=@InternalNo AND (ordersStatus.[Date] BETWEEN @TradingDay AND @TradingDay) AND OrdersStatus.Active=1 AND MarketWatch.Active=1 AND MarketWatch.Market=@Market "
         SQL = SQL & " UNION "
         SQL = SQL & "SELECT DISTINCT @mkt as Market, MarketWatch.SecuritySymbol, MarketWatch.SecurityCode, MarketWatch.ISINCode FROM MarketWatch INNER JOIN PostedOrdersStatus ON (MarketWatch.SecuritySymbol=PostedOrdersStatus.CharCode AND MarketWatch.Market=PostedOrdersStatus.Market) "
         SQL = SQL & " WHERE PostedOrdersStatus.custInternalNo=@InternalNo AND (PostedOrdersStatus.[Date] BETWEEN @TradingDay AND @TradingDay) AND PostedOrdersStatus.Active=1 AND MarketWatch.Active=1 "
         cmd.Parameters.Add("@mkt", omsMarket)
         cmd.Parameters.Add("@InternalNo", custInternalNo)
         cmd.Parameters.Add("@TradingDay", SqlDbType.DateTime).Value = TradingDay.Date
-        ' Appended after the UNION, this condition filters only the PostedOrdersStatus part.
+        ' Appended after the UNION, this condition filters the PostedOrdersStatus part, as the
+        ' same condition above filters the OrdersStatus part.
         SQL = SQL & " AND MarketWatch.Market=@Market "
         cmd.Parameters.Add("@Market", omsMarket)
         Try
@@ -255,9 +256,7 @@ Public Class clsUtilities
             adp.Fill(dt)
             Return dt
         Catch ex As Exception
-            ' On error a message box is shown and Nothing is returned, so callers must check for
-            ' Nothing.
-            MsgBox(ex.Message)
+            Throw ex
         End Try
 
     End Function

@@ -108,7 +108,7 @@ Public Class ClsUtilitiesTests
     End Sub
 
     <Fact>
-    Public Sub TradingDaySecurities_MatchTheDayAtMidnight_AndTheMarketNarrowsOnlyPostedOrders()
+    Public Sub TradingDaySecurities_MatchTheDayAtMidnight_InTheMarketAsked()
         Watch("AAA", 101, 3)
         Watch("CCC", 103, 2)
         Watch("DDD", 104, 2)
@@ -123,8 +123,7 @@ Public Class ClsUtilitiesTests
         Live(7, 5, Spot, 3, Filled, 10, 1, Day, "FFF", active:=0)
         Posted(8, 6, 3, Day, "FFF")
         Dim dt = util.getCustomerTradingDaySecurities(5, Day, 3)
-        Assert.Equal({"AAA", "CCC"}, Column(dt, "SecuritySymbol").OrderBy(Function(s) s))
-        Assert.Equal({3L, 3L}, Column(dt, "Market"))
+        Assert.Equal({"AAA"}, Column(dt, "SecuritySymbol"))
     End Sub
 
     <Fact>
@@ -146,6 +145,7 @@ Public Class ClsUtilitiesTests
         Assert.Equal({DBNull.Value, 102L}, rows(1).ItemArray)
         Assert.Equal({"Market", "SecuritySymbol", "SecurityCode", "ISINCode"},
                      util.GetOMSLiveSecurites(5, Day, 3).Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Throws(Of InvalidOperationException)(Function() New clsUtilities().GetOMSLiveSecurites(5, Day, 3, , True, dtSec))
     End Sub
 
     <Fact>
