@@ -150,42 +150,38 @@ Public Class clsUtilities
 
 
     End Function
-    ''' <summary>
-    ''' Each property returns a literal, not its constant, so a changed market number must be
-    ''' changed in both.
-    ''' </summary>
     Const m_ASE_OMS_MARKET As Integer = 3
     Public Shared ReadOnly Property ASE_OMS_MARKET() As Integer
         Get
-            Return 3
+            Return m_ASE_OMS_MARKET
         End Get
     End Property
 
     Const m_DFM_OMS_MARKET As Integer = 2
     Public Shared ReadOnly Property DFM_OMS_MARKET() As Integer
         Get
-            Return 2
+            Return m_DFM_OMS_MARKET
         End Get
     End Property
 
     Const m_ADSM_OMS_MARKET As Integer = 1
     Public Shared ReadOnly Property ADSM_OMS_MARKET() As Integer
         Get
-            Return 1
+            Return m_ADSM_OMS_MARKET
         End Get
     End Property
 
     Const m_DSM_OMS_MARKET As Integer = 4
     Public Shared ReadOnly Property DSM_OMS_MARKET() As Integer
         Get
-            Return 4
+            Return m_DSM_OMS_MARKET
         End Get
     End Property
 
     Const m_KSA_OMS_MARKET As Integer = 7
     Public Shared ReadOnly Property KSA_OMS_MARKET() As Integer
         Get
-            Return 7
+            Return m_KSA_OMS_MARKET
         End Get
     End Property
 
