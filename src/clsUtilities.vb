@@ -88,7 +88,6 @@ Public Class clsUtilities
             ' is needed.
             cmd = New SqlCommand("", New SqlConnection(omsConnectionStringHolder))
 
-            strSQL = String.Empty
             strSQL = "   SELECT OrderIdentifier as OrderNumber,CharCode AS ticker,"
 
 
@@ -191,8 +190,7 @@ Public Class clsUtilities
     ''' </summary>
     Public Function GetOMSLiveSecurites(ByVal Customer As Integer, ByVal AsDate As Date, ByVal market As Integer, Optional ByVal Transaction As System.Data.SqlClient.SqlTransaction = Nothing, Optional ByVal AddSecID As Boolean = False, Optional ByVal dtSec As DataTable = Nothing) As DataTable
         Try
-            Dim Sql As String
-            Dim dt As New DataTable
+            Dim dt As DataTable
             Dim drLive As DataRow
             Dim PrevLiveSec() As DataRow
             Dim LiveSec As New DataTable
@@ -226,7 +224,6 @@ Public Class clsUtilities
     Public Function getCustomerTradingDaySecurities(ByVal custInternalNo As Long, ByVal TradingDay As Date, ByVal omsMarket As Integer) As DataTable
         Dim cmd As New SqlCommand
         Dim dt As DataTable
-        Dim TmpMarket As Integer = -1
         Dim SQL As String = ""
         ' UNION merges live and posted orders and drops duplicate rows. Market is the passed
         ' number, not a table value.
