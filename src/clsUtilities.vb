@@ -59,8 +59,8 @@ Public Class clsUtilities
                 transDate = CType(reader.Item("MaxDate"), Date)
             End If
 
-        Catch formalException As SqlException
-            Throw formalException
+        Catch sqlEx As SqlException
+            Throw sqlEx
         Catch ex As Exception
             Throw ex
         Finally
